@@ -97,8 +97,8 @@ Public Class metaPostHTMLNewsletterProvider
         Dim objNAInfo As metaPostHTMLNewsletterProvider.NAArticleInfo = CreateNewsArticle(strModuleName, objNLInfo.ArticleID, item, userInfo, portalsettings)
         Dim moduleController As New DotNetNuke.Entities.Modules.ModuleController
         Dim objModule As Hashtable = moduleController.GetModuleSettings(objNLInfo.ModuleID)
-        objNLEdit.UpdateNewsletter(item.ItemId, item.Summary, DotNetNuke.Common.Globals.ManageUploadDirectory(NewContent, portalsettings.HomeDirectory), item.Title, userInfo.UserID, objNLInfo.ModuleID, objNAInfo.ArticleID, objNAInfo.ArticleModuleID, item.Publish, objModule)
-        MetaPostServices.SaveItemImages(item.ItemId, imageList, Me.ProviderKey, portalsettings, userInfo.UserID)
+        objNLEdit.UpdateNewsletter(objNLInfo.NewsletterID, item.Summary, DotNetNuke.Common.Globals.ManageUploadDirectory(NewContent, portalsettings.HomeDirectory), item.Title, userInfo.UserID, objNLInfo.ModuleID, objNAInfo.ArticleID, objNAInfo.ArticleModuleID, item.Publish, objModule)
+        MetaPostServices.SaveItemImages(objNLInfo.NewsletterID, imageList, Me.ProviderKey, portalsettings, userInfo.UserID)
 
         Return True
     End Function
