@@ -132,10 +132,11 @@ Namespace CYVANIX.HTMLNewsletter
             objCategoryController.AddNewsletterCategory(NewsletterID, oNLBase.RoleToCategoryID(RoleID))
             Dim objRole As RoleInfo = RoleController.Roles.Find(Function(r) r.RoleID = RoleID AndAlso r.PortalID = objPortalSettings.PortalID)
             If Not Published OrElse objRole Is Nothing Then Return False
+            Dim objNewsletter As NewsletterInfo = objController.GetNewsletterbyID(NewsletterID)
             Dim blnSent As Boolean = False
             For Each objUser As UserInfo In UserController.Users
                 If objUser.PortalID = objPortalSettings.PortalID AndAlso objUser.Roles.Contains(objRole.RoleName) Then
-                    Send(Settings, objUser.Email, objController.GetNewsletterbyID(NewsletterID))
+                    Send(Settings, objUser.Email, objNewsletter)
                     blnSent = True
                 End If
             Next
