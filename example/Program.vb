@@ -71,6 +71,7 @@ Module Program
     End Function
 
     Private Sub PrintItem(ByVal objItem As Item)
+        If objItem Is Nothing Then Console.WriteLine("  no item") : Return
         Console.WriteLine("  item")
         For Each objProperty As Reflection.PropertyInfo In GetType(Item).GetProperties()
             Dim objValue As Object = objProperty.GetValue(objItem)

@@ -47,6 +47,7 @@ Public Class metaPostHTMLNewsletterProvider
         Dim objNewsletterController As New CYVANIX.HTMLNewsletter.NewsletterController
         Dim objNewsletter As CYVANIX.HTMLNewsletter.NewsletterInfo
         objNewsletter = objNewsletterController.GetNewsletterbyID(CType(itemId, Integer))
+        If objNewsletter Is Nothing Then Return Nothing
         Return CreateItem(objNewsletter, portalSettings)
     End Function
     Public Function GetModulesForUser(ByVal userInfo As DotNetNuke.Entities.Users.UserInfo, ByVal portalSettings As DotNetNuke.Entities.Portals.PortalSettings, ByVal providerKey As String) As ModuleInfoStruct() Implements IPublishable.GetModulesForUser
@@ -197,6 +198,7 @@ Public Class metaPostHTMLNewsletterProvider
     Public Function SetItemCategories(ByVal itemId As String, ByVal itemCategories() As ITCrossing.ItemCategory, ByVal userInfo As DotNetNuke.Entities.Users.UserInfo, ByVal portalsettings As DotNetNuke.Entities.Portals.PortalSettings) As Boolean Implements IPublishable.SetItemCategories
         Dim objNL As New CYVANIX.HTMLNewsletter.NewsletterController
         Dim objNLinfo As CYVANIX.HTMLNewsletter.NewsletterInfo = objNL.GetNewsletterbyID(CType(itemId, Integer))
+        If objNLinfo Is Nothing Then Return False
         Dim objNLC As New CYVANIX.HTMLNewsletter.NewsletterCategoryController
         Dim objCats As ArrayList = objNLC.GetNewsletterCategorysByNewsletterID(CType(itemId, Integer))
 
