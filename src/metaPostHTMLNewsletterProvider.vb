@@ -55,20 +55,20 @@ Public Class metaPostHTMLNewsletterProvider
     End Function
 
     Public Function GetRecentItems(ByVal moduleLevelId As String, ByVal userInfo As DotNetNuke.Entities.Users.UserInfo, ByVal portalSettings As DotNetNuke.Entities.Portals.PortalSettings, ByVal numberofItems As Integer, ByVal requestType As IPublishable.RecentItemsRequestType, ByVal providerKey As String) As Item() Implements IPublishable.GetRecentItems
-        Dim nlEvents As New ArrayList
+        Dim nlItems As New ArrayList
         Dim objNLC As New CYVANIX.HTMLNewsletter.NewsletterController
         Dim objNL As ArrayList = objNLC.GetNewslettersForEdit(MetaPostServices.GetModuleIdByTabModuleId(moduleLevelId))
 
         Dim NLCount As Integer = 1
         For Each objNewsletter As CYVANIX.HTMLNewsletter.NewsletterInfo In objNL
             If objNewsletter.ModuleID Then
-                nlEvents.Add(CreateItem(objNewsletter, portalSettings))
+                nlItems.Add(CreateItem(objNewsletter, portalSettings))
                 NLCount = NLCount + 1
                 If NLCount > numberofItems Then Exit For
             End If
         Next
 
-        Return nlEvents.ToArray(GetType(Item))
+        Return nlItems.ToArray(GetType(Item))
     End Function
 
     Public Function DeleteItem(ByVal itemId As String, ByVal userInfo As DotNetNuke.Entities.Users.UserInfo, ByVal portalSettings As DotNetNuke.Entities.Portals.PortalSettings, ByVal itemType As Item.ItemType) As Boolean Implements IPublishable.DeleteItem
@@ -97,8 +97,8 @@ Public Class metaPostHTMLNewsletterProvider
         If objNLInfo.ArticleModuleID > 0 Then strModuleName = GetModuleTitle(objNLInfo.ArticleModuleID)
         Dim objNAInfo As metaPostHTMLNewsletterProvider.NAArticleInfo = CreateNewsArticle(strModuleName, objNLInfo.ArticleID, item, userInfo, portalsettings)
         Dim moduleController As New DotNetNuke.Entities.Modules.ModuleController
-        Dim objModule As Hashtable = moduleController.GetModuleSettings(objNLInfo.ModuleID)
-        objNLEdit.UpdateNewsletter(objNLInfo.NewsletterID, item.Summary, DotNetNuke.Common.Globals.ManageUploadDirectory(NewContent, portalsettings.HomeDirectory), item.Title, userInfo.UserID, objNLInfo.ModuleID, objNAInfo.ArticleID, objNAInfo.ArticleModuleID, item.Publish, objModule)
+        Dim objModuleSettings As Hashtable = moduleController.GetModuleSettings(objNLInfo.ModuleID)
+        objNLEdit.UpdateNewsletter(objNLInfo.NewsletterID, item.Summary, DotNetNuke.Common.Globals.ManageUploadDirectory(NewContent, portalsettings.HomeDirectory), item.Title, userInfo.UserID, objNLInfo.ModuleID, objNAInfo.ArticleID, objNAInfo.ArticleModuleID, item.Publish, objModuleSettings)
         MetaPostServices.SaveItemImages(objNLInfo.NewsletterID, imageList, Me.ProviderKey, portalsettings, userInfo.UserID)
 
         Return True
@@ -114,8 +114,8 @@ Public Class metaPostHTMLNewsletterProvider
         Dim NewContent As String = AddHref(item.Content, portalsettings)
         Dim objNAInfo As metaPostHTMLNewsletterProvider.NAArticleInfo = CreateNewsArticle("", 0, item, userInfo, portalsettings)
         Dim moduleController As New DotNetNuke.Entities.Modules.ModuleController
-        Dim objModule As Hashtable = moduleController.GetModuleSettings(intModuleID)
-        newID = objNLEdit.AddNewsletter(item.Summary, DotNetNuke.Common.Globals.ManageUploadDirectory(NewContent, portalsettings.HomeDirectory), item.Title, userInfo.UserID, intModuleID, objNAInfo.ArticleID, objNAInfo.ArticleModuleID, item.Publish, objModule)
+        Dim objModuleSettings As Hashtable = moduleController.GetModuleSettings(intModuleID)
+        newID = objNLEdit.AddNewsletter(item.Summary, DotNetNuke.Common.Globals.ManageUploadDirectory(NewContent, portalsettings.HomeDirectory), item.Title, userInfo.UserID, intModuleID, objNAInfo.ArticleID, objNAInfo.ArticleModuleID, item.Publish, objModuleSettings)
         MetaPostServices.SaveItemImages(newID, imageList, Me.ProviderKey, portalsettings, userInfo.UserID)
         Return newID
     End Function
@@ -220,9 +220,9 @@ Public Class metaPostHTMLNewsletterProvider
                     Next
                     If bRemove = True Then
                         objNACatInfo = Me.GetNACategoryInfo(objCat.CategoryID.ToString, "", userInfo, portalsettings)
-                        Dim mvpn As New metaPostVentrianNewsArticleProvider
+                        Dim mpvn As New metaPostVentrianNewsArticleProvider
                         With objNLinfo
-                            mvpn.DeleteItem(.ArticleID.ToString, userInfo, portalsettings, Item.ItemType.Page)
+                            mpvn.DeleteItem(.ArticleID.ToString, userInfo, portalsettings, Item.ItemType.Page)
                             objNL.UpdateNewsletter(.NewsletterID, .NewsletterSummary, .NewsletterBody, .NewsletterDesc, .NewsletterAttachment, .NewsletterRoleSent, userInfo.UserID, userInfo.Email, .ModuleID, 0, 0, .Published)
                         End With
 
@@ -242,9 +242,9 @@ Public Class metaPostHTMLNewsletterProvider
                 objNLE.SetVentrianCategory(CType(itemId, Integer), CType(newCat.CategoryId, Integer))
             ElseIf CType(newCat.CategoryId, Integer) > oNLBase.CategoryEmail Then
                 Dim moduleController As New DotNetNuke.Entities.Modules.ModuleController
-                Dim objModule As Hashtable = moduleController.GetModuleSettings(objNLinfo.ModuleID)
+                Dim objModuleSettings As Hashtable = moduleController.GetModuleSettings(objNLinfo.ModuleID)
                 Dim bOK As Boolean = False
-                bOK = objNLE.SendNewsletterRole(objModule, portalsettings, oNLBase.CategoryIDToRole(newCat.CategoryId), CType(itemId, Integer), objNLinfo.Published)
+                bOK = objNLE.SendNewsletterRole(objModuleSettings, portalsettings, oNLBase.CategoryIDToRole(newCat.CategoryId), CType(itemId, Integer), objNLinfo.Published)
             End If
         Next
         Return True
