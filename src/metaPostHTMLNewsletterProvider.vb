@@ -243,8 +243,7 @@ Public Class metaPostHTMLNewsletterProvider
             ElseIf CType(newCat.CategoryId, Integer) > oNLBase.CategoryEmail Then
                 Dim moduleController As New DotNetNuke.Entities.Modules.ModuleController
                 Dim objModuleSettings As Hashtable = moduleController.GetModuleSettings(objNLinfo.ModuleID)
-                Dim bOK As Boolean = False
-                bOK = objNLE.SendNewsletterRole(objModuleSettings, portalsettings, oNLBase.CategoryIDToRole(newCat.CategoryId), CType(itemId, Integer), objNLinfo.Published)
+                objNLE.SendNewsletterRole(objModuleSettings, portalsettings, oNLBase.CategoryIDToRole(newCat.CategoryId), CType(itemId, Integer), objNLinfo.Published)
             End If
         Next
         Return True
@@ -272,15 +271,13 @@ Public Class metaPostHTMLNewsletterProvider
         Next
         If Not strModuleName = "" Then
             Dim mpvn As New metaPostVentrianNewsArticleProvider
-            Dim NAitem As Item = item
-            NAitem.Categories = aNACategories.ToArray(GetType(String))
+            item.Categories = aNACategories.ToArray(GetType(String))
             If inModuleName <> "" Then
                 newNAInfo.ArticleID = inArticleID
-                NAitem.ItemId = inArticleID.ToString
-                Dim blnEditItem As Boolean = False
-                blnEditItem = mpvn.EditItem(strModuleLevelID, userinfo, portalsettings, NAitem)
+                item.ItemId = inArticleID.ToString
+                mpvn.EditItem(strModuleLevelID, userinfo, portalsettings, item)
             Else
-                newNAInfo.ArticleID = mpvn.NewItem(strModuleLevelID, userinfo, portalsettings, NAitem)
+                newNAInfo.ArticleID = mpvn.NewItem(strModuleLevelID, userinfo, portalsettings, item)
             End If
         End If
 
